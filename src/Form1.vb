@@ -41,6 +41,7 @@ Public Class Form1
 
     Private Sub Form1_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         mServ.Terminate()
+        NotifyIcon1.Dispose()
         ' Releases the foreground watcher thread, which would otherwise keep the process alive.
         mTerminationEvent.Set()
     End Sub
