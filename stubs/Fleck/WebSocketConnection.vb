@@ -22,18 +22,22 @@ Public Class WebSocketConnection
 
     Friend Shared Sub Serve(client As TcpClient, config As Action(Of WebSocketConnection))
         Using client
-            Dim stream = client.GetStream()
-            Dim key = ReadUpgradeKey(stream)
-            If key Is Nothing Then Return
-            Dim accept = Convert.ToBase64String(SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(key & "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")))
-            Dim reply = Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Upgrade: websocket" & vbCrLf &
-                                                "Connection: Upgrade" & vbCrLf & "Sec-WebSocket-Accept: " & accept & vbCrLf & vbCrLf)
-            stream.Write(reply, 0, reply.Length)
+            Try
+                Dim stream = client.GetStream()
+                Dim key = ReadUpgradeKey(stream)
+                If key Is Nothing Then Return
+                Dim accept = Convert.ToBase64String(SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(key & "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")))
+                Dim reply = Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Upgrade: websocket" & vbCrLf &
+                                                    "Connection: Upgrade" & vbCrLf & "Sec-WebSocket-Accept: " & accept & vbCrLf & vbCrLf)
+                stream.Write(reply, 0, reply.Length)
 
-            Dim connection As New WebSocketConnection
-            connection.mSocket = WebSocketProtocol.CreateFromStream(stream, True, Nothing, TimeSpan.Zero)
-            config(connection)
-            connection.Receive()
+                Dim connection As New WebSocketConnection
+                connection.mSocket = WebSocketProtocol.CreateFromStream(stream, True, Nothing, TimeSpan.Zero)
+                config(connection)
+                connection.Receive()
+            Catch ex As IOException
+                ' the client went during the handshake
+            End Try
         End Using
     End Sub
 
