@@ -50,6 +50,7 @@ Public Class clsBridgeHttpClient
 
     Public Function HandleRequest() As Boolean
         Try
+            If Not clsMisc.IsLocalOrigin(Me.mHttpContext.Request.Headers("Origin")) Then Throw New Exception("Page of another site")
             Me.mHttpContext.Response.AddHeader("Access-Control-Allow-Origin", "*")
             Me.mHttpContext.Response.AddHeader("Access-Control-Allow-Credentials", "true")
             Me.mHttpContext.Response.AddHeader("Expires", "-1")
@@ -148,7 +149,7 @@ Public Class clsBridgeHttpClient
             jo(keys(keys.Count - 1)) = False
         ElseIf strVal = "true" Then
             jo(keys(keys.Count - 1)) = True
-        ElseIf IsNumeric(strVal) Then
+        ElseIf Double.TryParse(strVal, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Nothing) Then
             jo(keys(keys.Count - 1)) = Val(strVal)
         Else
             jo(keys(keys.Count - 1)) = strVal

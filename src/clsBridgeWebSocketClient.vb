@@ -140,7 +140,7 @@ Public Class clsBridgeWebSocketClient : Implements IDisposable, IRequestMaker
                 QC_ReleaseSender(mQCGeneralSender)
             End If
             If mQCGeneralReceiver <> IntPtr.Zero Then
-                QC_ReleaseSender(mQCGeneralReceiver)
+                QC_ReleaseReceiver(mQCGeneralReceiver)
             End If
 
             mHub = Nothing
@@ -307,7 +307,7 @@ Public Class clsBridgeWebSocketClient : Implements IDisposable, IRequestMaker
 
             ' We have received from the client the result of an AJAX-type request
             If messageType = "REQUESTRESULT" And mMode = "Excel" Then
-                HandleRequestResult(Split(MessageText, vbTab))
+                HandleRequestResult(Split(MessageText, vbTab, 3))
                 Return True
             End If
 

@@ -40,6 +40,7 @@ Public Class clsGarterexBridge
             myEventLog.Source = "Excel RTD Bridge"
 
             myEventLog.WriteEntry(Msg)
+            myEventLog.Dispose()
             Log(Msg)
         Catch ex As System.Exception
             'can't do anything about errors in writing to the log
@@ -65,6 +66,10 @@ Public Class clsGarterexBridge
 
     Private Sub OnFleckConnectionOpen(socket As Fleck.WebSocketConnection)
         If mTerminating Then
+            Return
+        End If
+        If Not clsMisc.IsLocalOrigin(socket.ConnectionInfo.Origin) Then
+            socket.Close()
             Return
         End If
         Dim bws = New clsBridgeWebSocketClient(Me, socket)
@@ -106,8 +111,10 @@ Public Class clsGarterexBridge
             mEventClose.Set()
 
             If (mFleck_NonSecure IsNot Nothing) Then
+                Me.mFleck_NonSecure.Dispose()
                 Me.mFleck_NonSecure = Nothing
             End If
+            If Me.mHTTPListener IsNot Nothing Then Me.mHTTPListener.Close()
         Catch ex As System.Exception
             WriteToSysLog("ERROR in bridge shutdown: " + ex.Message)
         End Try
@@ -292,16 +299,16 @@ Public Class clsGarterexBridge
 
         Catch ex As Exception
             Me.Log("Error in HTTP listener acceptance:" & ex.Message)
+            If Not mTerminating AndAlso Me.mHTTPListener.IsListening Then Me.mHTTPListener.BeginGetContext(New AsyncCallback(AddressOf ListenerCallback), Me.mHTTPListener)
         End Try
 
     End Sub
 
     Private Sub HttpRequestProc(context As HttpListenerContext)
         Dim hc = New clsBridgeHttpClient(Me, context)
-        If hc.HandleRequest = False Then
-            'we didn't destroy it before returning, so leave it behind
-            mHTTPClients(hc.SessionId) = hc
-        End If
+        'registered first, as the result can come back before HandleRequest returns; it removes itself when done
+        mHTTPClients(hc.SessionId) = hc
+        hc.HandleRequest()
     End Sub
     Friend Sub HandleHttpRequestTermination(hc As clsBridgeHttpClient)
         Dim junk As clsBridgeHttpClient = Nothing

@@ -20,8 +20,8 @@ Public Class clsMisc
             Return "null"
         ElseIf TypeOf X Is Boolean Then
             Return IIf(CBool(X), "true", "false")
-        ElseIf IsNumeric(X) And Not ForceAsText Then
-            Return CStr(X)
+        ElseIf IsNumeric(X) And Not ForceAsText And Not TypeOf X Is String Then
+            Return Convert.ToString(X, Globalization.CultureInfo.InvariantCulture)
         Else
             ' force any content to be escaped json
             Return JsonConvert.ToString(CStr(X))
@@ -69,7 +69,7 @@ Public Class clsMisc
         ElseIf X Is Nothing Or X Is DBNull.Value Then
             Return ""
         ElseIf IsNumeric(X) Then
-            Return CStr(X)
+            Return Convert.ToString(X, Globalization.CultureInfo.InvariantCulture)
         ElseIf IsDate(X) And Not X.GetType.ToString = "System.String" Then ' isdate returns true for text sometimes
             ' assume xsd:dateTime & xsd:time types (not xsd:date)
             Return Format(CDate(X), "yyyy-MM-dd") & "T" & Format(CDate(X), "HH:mm:ss")
@@ -99,9 +99,9 @@ Public Class clsMisc
     Public Shared Function ValidateEmailAddress(X As String) As Boolean
         ' just check if all caps contains @, one period followed by letters
         X = UCase(X)
-        ' Upper-casing first lets the pattern list only A-Z; the last label must be 2 to 4
+        ' Upper-casing first lets the pattern list only A-Z; the last label must be 2 or more
         ' letters.
-        If Regex.IsMatch(X, "^[A-Z0-9._%+-]+@[A-Z0-9.-]+\.[A-Z]{2,4}$") Then
+        If Regex.IsMatch(X, "^[A-Z0-9._%+-]+@[A-Z0-9.-]+\.[A-Z]{2,}$") Then
             Return True
         Else
             Return False
@@ -140,6 +140,7 @@ Public Class clsMisc
             Dim myByte As Byte() = enc.GetBytes(SourceText)
             Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider()
             Dim result As Byte() = md5.ComputeHash(myByte)
+            md5.Dispose()
 
             Dim myhash As String = ""
             For Each x In result
@@ -152,6 +153,14 @@ Public Class clsMisc
             ' Any failure returns an empty string instead of throwing.
             Return ""
         End Try
+    End Function
+
+    ''' <summary>
+    ''' check if an Origin header is empty (the caller is no web page) or names a page of this machine
+    ''' </summary>
+    Public Shared Function IsLocalOrigin(Origin As String) As Boolean
+        Dim originUri As Uri = Nothing
+        Return Origin = "" OrElse (Uri.TryCreate(Origin, UriKind.Absolute, originUri) AndAlso originUri.IsLoopback)
     End Function
 
     ''' <summary>

@@ -4,7 +4,10 @@ Imports System.Net
 Imports System.Net.Sockets
 
 Public Class WebSocketServer
+    Implements IDisposable
+
     Private mListener As TcpListener
+    Private mDisposed As Boolean
 
     Public Property RestartAfterListenError As Boolean
 
@@ -37,11 +40,19 @@ Public Class WebSocketServer
                 Dim connectionThread As New Thread(Sub() WebSocketConnection.Serve(client, config))
                 connectionThread.IsBackground = True
                 connectionThread.Start()
+            Catch ex As Exception When mDisposed
+                Return
             Catch ex As SocketException
                 If Not RestartAfterListenError Then Return
                 mListener.Stop()
                 mListener.Start()
             End Try
         Loop
+    End Sub
+
+    ' Stops listening; the clients already connected stay.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mDisposed = True
+        mListener.Stop()
     End Sub
 End Class

@@ -75,8 +75,11 @@ Public Class BridgeTests
         End Using
         Using client As New TestSocket
             client.Receive()
-            client.Send("{""channel"":""nobody""}")
-            Assert.Equal("{""error"":""no-active-app"",""channel"":""nobody""}", client.Receive())
+            client.Send("{""channel"":""1,000""}")
+            Assert.Equal("{""error"":""no-active-app"",""channel"":""1,000""}", client.Receive())
+        End Using
+        Using client As New TestSocket("http://example.com")
+            Assert.Null(client.Receive())
         End Using
         Using client As New TestSocket
             client.Receive()
@@ -86,6 +89,12 @@ Public Class BridgeTests
         End Using
         Assert.Equal("ERR:excel-rtd-not-running", Http.GetStringAsync("nobody/request?a=1").Result)
         Assert.Equal(HttpStatusCode.BadRequest, Http.GetAsync("nobody/other").Result.StatusCode)
+        For Each origin In {"http://localhost:8080", "http://example.com"}
+            Dim fromPage As New HttpRequestMessage(HttpMethod.Get, "nobody/request?a=1")
+            fromPage.Headers.Add("Origin", origin)
+            Assert.Equal(If(origin = "http://example.com", "{""errorMessage"":""Invalid request""}", "ERR:excel-rtd-not-running"),
+                         Http.SendAsync(fromPage).Result.Content.ReadAsStringAsync().Result)
+        Next
     End Sub
 
     <Fact>
@@ -118,8 +127,8 @@ Public Class BridgeTests
             Dim request = excel.Receive().Split(ControlChars.Tab)
             Assert.Equal({"REQUEST", "{""commandType"":""Quote.Get"",""symbol"":""EURUSD""}"}, {request(0), request(3)})
 
-            excel.Send("REQUESTRESULT" & vbTab & request(2) & vbTab & "{""bid"":1.25}")
-            Assert.Equal("{""bid"":1.25}", api.Receive())
+            excel.Send("REQUESTRESULT" & vbTab & request(2) & vbTab & "{""bid"":" & vbTab & "1.25}")
+            Assert.Equal("{""bid"":" & vbTab & "1.25}", api.Receive())
             api.Send("{""symbol"":""EURUSD""}")
             Assert.Equal("{""error"":""invalid-request""}", api.Receive())
         End Using

@@ -54,8 +54,9 @@ Public Class TestSocket
     Private ReadOnly mSocket As New ClientWebSocket
     Private ReadOnly mReceived As New BlockingCollection(Of String)
 
-    Public Sub New()
+    Public Sub New(Optional origin As String = Nothing)
         EnsureStarted()
+        If origin IsNot Nothing Then mSocket.Options.SetRequestHeader("Origin", origin)
         mSocket.ConnectAsync(New Uri("ws://127.0.0.1:" & TestPort & "/"), CancellationToken.None).Wait()
         Dim receiver As New Thread(AddressOf ReceiveLoop) With {.IsBackground = True}
         receiver.Start()
@@ -100,6 +101,7 @@ Public Class TestSocket
 
     ''' <summary>An Excel session on the channel, once the bridge has sent it the topic list "2, A=x".</summary>
     Public Shared Function ExcelSession(channel As String) As TestSocket
+        EnsureStarted()
         WriteChannel(channel & "_TotalTopicList", "2" & vbCr & "A=x")
         Dim excel = Authenticated("Excel", channel)
         Assert.Equal("TOPICS" & vbTab & "2" & vbCr & "A=x", excel.Receive())
