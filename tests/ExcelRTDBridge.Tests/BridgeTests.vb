@@ -89,11 +89,12 @@ Public Class BridgeTests
         End Using
         Assert.Equal("ERR:excel-rtd-not-running", Http.GetStringAsync("nobody/request?a=1").Result)
         Assert.Equal(HttpStatusCode.BadRequest, Http.GetAsync("nobody/other").Result.StatusCode)
-        For Each origin In {"http://localhost:8080", "http://example.com"}
+        ' A page of this machine gets through; one of another site is refused.
+        For Each answer In New Dictionary(Of String, String) From {
+                {"http://localhost:8080", "ERR:excel-rtd-not-running"}, {"http://example.com", "{""errorMessage"":""Invalid request""}"}}
             Dim fromPage As New HttpRequestMessage(HttpMethod.Get, "nobody/request?a=1")
-            fromPage.Headers.Add("Origin", origin)
-            Assert.Equal(If(origin = "http://example.com", "{""errorMessage"":""Invalid request""}", "ERR:excel-rtd-not-running"),
-                         Http.SendAsync(fromPage).Result.Content.ReadAsStringAsync().Result)
+            fromPage.Headers.Add("Origin", answer.Key)
+            Assert.Equal(answer.Value, Http.SendAsync(fromPage).Result.Content.ReadAsStringAsync().Result)
         Next
     End Sub
 
