@@ -211,9 +211,9 @@ Public Class clsGarterexBridge
                 Dim AppID = ""
 
                 For Each strAppId In mExcelRTDApps.Keys
-                    Dim sms As String = ""
-                    If mExcelRTDApps.TryGetValue(strAppId, sms) Then
-                        If sms = client.SessionId Then
+                    Dim appSessionId As String = ""
+                    If mExcelRTDApps.TryGetValue(strAppId, appSessionId) Then
+                        If appSessionId = client.SessionId Then
                             AppID = strAppId
                         End If
                     End If
@@ -235,9 +235,9 @@ Public Class clsGarterexBridge
                     End If
                 End If
 
-                Dim somejunk As clsBridgeWebSocketClient = Nothing
-                If Me.mWebSocketClientList.TryRemove(sid, somejunk) Then
-                    somejunk.Dispose()
+                Dim removedClient As clsBridgeWebSocketClient = Nothing
+                If Me.mWebSocketClientList.TryRemove(sid, removedClient) Then
+                    removedClient.Dispose()
                 End If
             Next
 
@@ -353,7 +353,7 @@ Public Class clsGarterexBridge
     End Sub
 
     Public Sub HandleRequestResult(RequestId As String, ResultData As String)
-        Dim hc As IRequestMaker = Nothing
+        Dim caller As IRequestMaker = Nothing
 
         Try
             Dim pr As clsBridgePendingRequest = Nothing
@@ -367,10 +367,10 @@ Public Class clsGarterexBridge
 
                     Select Case pr.CallerType
                         Case "http"
-                            blgot = Me.mHTTPClients.TryGetValue(pr.CallerId, hc)
+                            blgot = Me.mHTTPClients.TryGetValue(pr.CallerId, caller)
 
                         Case "ws"
-                            blgot = Me.mWebSocketClientList.TryGetValue(pr.CallerId, hc)
+                            blgot = Me.mWebSocketClientList.TryGetValue(pr.CallerId, caller)
                     End Select
 
                     If blgot Then
@@ -398,7 +398,7 @@ Public Class clsGarterexBridge
                             End Try
                         End If
 
-                        hc.ReceiveRequestResponse(RequestId, ResultData)
+                        caller.ReceiveRequestResponse(RequestId, ResultData)
                     Else
                         'caller has disconnected willingly, or websocket has been closed. We do not attempt to fix this for now
                     End If
@@ -407,8 +407,8 @@ Public Class clsGarterexBridge
             End If
 
         Catch ex As System.Exception
-            If hc IsNot Nothing Then
-                hc.ReceiveRequestResponse(RequestId, "{""errorMessage"":""unexpected-error""}")
+            If caller IsNot Nothing Then
+                caller.ReceiveRequestResponse(RequestId, "{""errorMessage"":""unexpected-error""}")
             End If
         End Try
     End Sub
