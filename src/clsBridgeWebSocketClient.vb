@@ -205,8 +205,6 @@ Public Class clsBridgeWebSocketClient : Implements IDisposable, IRequestMaker
         Try
             If mIsDead Then Exit Sub
 
-            Dim ms As Long = CLng((Now.ToUniversalTime() - New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalMilliseconds)
-
             If mMode = "API" Then
                 SendDownSocket("{""ping"":true}")
             Else
