@@ -14,7 +14,7 @@ Public Class BridgeTests
     End Function
 
     <Fact>
-    Public Sub Job1_Start_ServesWebSocketOnConfiguredPortAndHttp()
+    Public Sub Start_ServesWebSocketOnConfiguredPortAndHttp()
         Using client As New TestSocket
             Assert.Matches("^AUTH\t[0-9a-f]{32}$", client.Receive())
         End Using
@@ -26,7 +26,7 @@ Public Class BridgeTests
     ' Starts the exe itself, as the README does, beside a tray (trayer) on the tests' X display, with
     ' its WebSocket server moved to port 31335, and picks "Terminate bridge" from its tray menu.
     <Fact>
-    Public Sub Job2_Stop_TrayMenuTerminateBridgeEndsTheProgram()
+    Public Sub Stop_TrayMenuTerminateBridgeEndsTheProgram()
         Dim folder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "app")
         If Directory.Exists(folder) Then Directory.Delete(folder, True)
         Directory.CreateDirectory(folder)
@@ -99,7 +99,7 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
-    Public Sub Job3_ExcelSession_RelaysTopicsCommandsAndData()
+    Public Sub ExcelSession_RelaysTopicsCommandsAndData()
         Dim channel = NewChannel()
         Using excel = TestSocket.ExcelSession(channel)
             Assert.Equal("tm" & vbLf & "1" & vbCr & "A" & vbLf, TakeChannel(channel & "_Excel"))
@@ -120,7 +120,7 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
-    Public Sub Job4_ApiClient_RequestGoesToExcelAndResultComesBack()
+    Public Sub ApiClient_RequestGoesToExcelAndResultComesBack()
         Dim channel = NewChannel()
         Using excel = TestSocket.ExcelSession(channel), api = TestSocket.ApiClient(channel, False)
             api.Send("{""ping"":true}")
@@ -136,7 +136,7 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
-    Public Sub Job5_Http_QueryAndPostGoToExcelAndXmlHasDates()
+    Public Sub Http_QueryAndPostGoToExcelAndXmlHasDates()
         Dim channel = NewChannel()
         Using excel = TestSocket.ExcelSession(channel)
             Dim pending = Http.GetAsync(channel & "/request?candle-size=5&live=true&symbol=EURUSD")
@@ -160,7 +160,7 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
-    Public Sub Job6_Streaming_GoesToAllOrToOneClientThatWantsIt()
+    Public Sub Streaming_GoesToAllOrToOneClientThatWantsIt()
         Dim channel = NewChannel()
         Using excel = TestSocket.ExcelSession(channel), one = TestSocket.ApiClient(channel, True),
               other = TestSocket.ApiClient(channel, True), quiet = TestSocket.ApiClient(channel, False)
@@ -178,7 +178,7 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
-    Public Sub Job7_Sender_WritesItsChannel()
+    Public Sub Sender_WritesItsChannel()
         Dim channel = NewChannel()
         Using sender = TestSocket.Authenticated("Sender", channel)
             sender.Send("SEND" & vbTab & "0" & vbTab & "price=1.5")
@@ -187,7 +187,7 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
-    Public Sub Job8_Receiver_RelaysItsChannel()
+    Public Sub Receiver_RelaysItsChannel()
         Dim channel = NewChannel()
         Using receiver = TestSocket.Authenticated("Receiver", channel)
             WriteChannel(channel, "price=1.5")
@@ -196,7 +196,7 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
-    Public Sub Job9_CleanUp_RemovesCandleStoreAndTellsApiClientsExcelWent()
+    Public Sub CleanUp_RemovesCandleStoreAndTellsApiClientsExcelWent()
         Dim channel = NewChannel()
         Dim excel = TestSocket.ExcelSession(channel)
         Using watcher = TestSocket.ApiClient(channel, False)
